@@ -9,6 +9,7 @@ Public Module WebApiConfig
         Else
             config.SuppressDefaultHostAuthentication()
             config.Filters.Add(New System.Web.Http.HostAuthenticationFilter("Bearer"))
+            config.Filters.Add(New MyAuthorizeAttribute())
 
             ' Configuración y servicios de API web
             ' Rutas de API web

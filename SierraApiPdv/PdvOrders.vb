@@ -11,12 +11,12 @@ Namespace SierraApiPdv
             Return objConnection
         End Function
 
-        ' Rows of a PDV table (orders or tickets); fecha "today", a day yyyy-MM-dd, or Nothing for all days.
-        Friend Function ReadTickets(strTable As String, fecha As String) As List(Of ticket)
+        ' Rows of a PDV table (orders or tickets) of one day (as ParseFecha gives it), or of all days for Nothing.
+        Friend Function ReadTickets(strTable As String, strDay As String) As List(Of ticket)
             Dim lstTickets As New List(Of ticket)
             Using objConnection = OpenConnection(), objCommand = objConnection.CreateCommand()
-                objCommand.CommandText = "SELECT folio, fecha, total FROM " & strTable & If(fecha Is Nothing, "", " WHERE date(fecha) = @fecha") & " ORDER BY folio"
-                If fecha IsNot Nothing Then objCommand.Parameters.AddWithValue("@fecha", ParseFecha(fecha))
+                objCommand.CommandText = "SELECT folio, fecha, total FROM " & strTable & If(strDay Is Nothing, "", " WHERE date(fecha) = @fecha") & " ORDER BY folio"
+                If strDay IsNot Nothing Then objCommand.Parameters.AddWithValue("@fecha", strDay)
                 Using objReader = objCommand.ExecuteReader()
                     While objReader.Read()
                         lstTickets.Add(New ticket With {.folio = objReader.GetInt64(0), .fecha = objReader.GetString(1), .total = objReader.GetDecimal(2)})
@@ -48,7 +48,8 @@ Namespace SierraApiPdv
         Public Function GetTickets(fecha As String, strSessionId As String, strClientIp As String, strUrlPath As String, strUserId As String, strUser As String, strMethod As String) As String
             Dim objResult As New TicketsInternal With {.status = "200"}
             Try
-                objResult.ticketsResponse = New tickets With {.ticket = ReadTickets("tickets", fecha), .fecha = ParseFecha(fecha)}
+                Dim strDay = ParseFecha(fecha)
+                objResult.ticketsResponse = New tickets With {.ticket = ReadTickets("tickets", strDay), .fecha = strDay}
             Catch ex As Exception
                 objResult.status = "500"
             End Try
@@ -60,8 +61,9 @@ Namespace SierraApiPdv
         Public Function GetAuditoriaIngresos(fecha As String, strSessionId As String, strClientIp As String, strUrlPath As String, strUserId As String, strUser As String, strMethod As String) As String
             Dim objResult As New auditoriaInternal With {.status = "200"}
             Try
-                Dim lstTickets = ReadTickets("tickets", fecha)
-                objResult.audResponse = New auditoria With {.status = "200", .data = New dataAud With {.fecha = ParseFecha(fecha), .tickets = lstTickets.Count, .total = lstTickets.Sum(Function(t) t.total)}}
+                Dim strDay = ParseFecha(fecha)
+                Dim lstTickets = ReadTickets("tickets", strDay)
+                objResult.audResponse = New auditoria With {.status = "200", .data = New dataAud With {.fecha = strDay, .tickets = lstTickets.Count, .total = lstTickets.Sum(Function(t) t.total)}}
             Catch ex As Exception
                 objResult.status = "500"
             End Try

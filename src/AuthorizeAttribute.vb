@@ -55,7 +55,8 @@ Public Class AuthorizeAttribute
     End Sub
 
     Public Overrides Sub OnAuthorization(actionContext As HttpActionContext)
-        If Not IsAuthorized(actionContext) Then
+        If Not IsAuthorized(actionContext) AndAlso Not (actionContext.ActionDescriptor.GetCustomAttributes(Of AllowAnonymousAttribute)().Any() OrElse
+                actionContext.ControllerContext.ControllerDescriptor.GetCustomAttributes(Of AllowAnonymousAttribute)().Any()) Then
             HandleUnauthorizedRequest(actionContext)
         Else
             Dim mBearerToken As String = String.Empty

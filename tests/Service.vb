@@ -15,7 +15,9 @@ Public Class Service
         Process.Start("rm", "-rf " & Site).WaitForExit()
         Process.Start("cp", "-r " & Path.Combine(strRoot, "site") & " " & Site).WaitForExit()
         Process.Start("rm", "-rf " & Path.Combine(Site, "App_Data")).WaitForExit()
-        If blnDebug Then File.WriteAllText(Site & "/Web.config", File.ReadAllText(Site & "/Web.config").Replace("""DebugMode"" value=""false""", """DebugMode"" value=""true"""))
+        Dim strConfig = File.ReadAllText(Site & "/Web.config").Replace("""ApiKey"" value=""YOUR_API_KEY""", """ApiKey"" value=""test-key""")
+        If blnDebug Then strConfig = strConfig.Replace("""DebugMode"" value=""false""", """DebugMode"" value=""true""")
+        File.WriteAllText(Site & "/Web.config", strConfig)
         If Not blnJwtParameters Then File.Delete(Site & "/JWT_Parameters.json")
         objProcess = Process.Start(New ProcessStartInfo(Path.Combine(strRoot, "start.sh"), intPort & " " & Site) With {.UseShellExecute = False})
         strUrl = "http://127.0.0.1:" & intPort

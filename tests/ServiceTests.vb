@@ -96,11 +96,11 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub PostTicketsChecksTheApiKey()
-        Dim objResponse = objService.Send("/tickets/X-API-KEY/YOUR_API_KEY", objService.Token("admin"), """venta""")
+    Public Sub PostTicketsChecksTheApiKeySetting()
+        Dim objResponse = objService.Send("/tickets/X-API-KEY/test-key", objService.Token("admin"), """venta""")
         Assert.Equal(HttpStatusCode.OK, objResponse.StatusCode)
         Assert.Contains("""msg"":""OK""", objResponse.Body())
-        objResponse = objService.Send("/tickets/X-API-KEY/another", objService.Token("admin"), """venta""")
+        objResponse = objService.Send("/tickets/X-API-KEY/YOUR_API_KEY", objService.Token("admin"), """venta""")
         Assert.Equal(HttpStatusCode.Unauthorized, objResponse.StatusCode)
         Assert.Contains("""msg"":""Error""", objResponse.Body())
     End Sub

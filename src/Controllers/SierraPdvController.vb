@@ -335,7 +335,7 @@ Namespace Controllers
             Dim httpResponse As HttpResponseMessage
             Dim jsonOutput As String
 
-            If APIKey = "YOUR_API_KEY" Then
+            If APIKey = ConfigurationManager.AppSettings("ApiKey") Then
                 jsonOutput = "{ ""msg"":""OK"" }"
                 httpResponse = Request.CreateResponse(HttpStatusCode.OK)
             Else

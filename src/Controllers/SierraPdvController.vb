@@ -164,7 +164,6 @@ Namespace Controllers
 
             WriteActivityLog("SessionID: " & strSessionId & " -- " & strClientIp & " -- User: " & dataUser.user & " -- REQUEST GET Orders.", 1)
             Dim objPdvGetAud As New SierraApiPdv.PdvAud
-            Dim resOrdersReponse As auditoria
             Dim objOrders = JsonConvert.DeserializeObject(Of auditoriaInternal)(objPdvGetAud.GetAuditoriaIngresos(fecha, strSessionId, strClientIp, strUrlPath, dataUser.userid, dataUser.user, strMethod))
 
 
@@ -173,12 +172,10 @@ Namespace Controllers
 
             If objOrders.status = "200" Then
                 httpResponse = Request.CreateResponse(HttpStatusCode.OK)
-                resOrdersReponse = New auditoria
                 jsonOutput = JsonConvert.SerializeObject(objOrders.audResponse)
             Else
                 httpResponse = Request.CreateResponse(HttpStatusCode.InternalServerError)
-                Dim dataRes As New dataAud
-                jsonOutput = JsonConvert.SerializeObject(New auditoria With {.status = "500", .data = dataRes})
+                jsonOutput = JsonConvert.SerializeObject(New auditoria With {.status = "500", .data = New dataAud})
             End If
 
             httpResponse.Content = New StringContent(jsonOutput, Encoding.UTF8, "application/json")
@@ -248,7 +245,6 @@ Namespace Controllers
 
             WriteActivityLog("SessionID: " & strSessionId & " -- " & strClientIp & " -- User: " & dataUser.user & " -- REQUEST GET Orders.", 1)
             Dim objPdvGet As New SierraApiPdv.PdvTickets
-            Dim resTicketsReponse As tickets
             Dim objOrders = JsonConvert.DeserializeObject(Of TicketsInternal)(objPdvGet.GetTickets(fecha, strSessionId, strClientIp, strUrlPath, dataUser.userid, dataUser.user, strMethod))
 
 
@@ -257,12 +253,10 @@ Namespace Controllers
 
             If objOrders.status = "200" Then
                 httpResponse = Request.CreateResponse(HttpStatusCode.OK)
-                resTicketsReponse = New tickets
                 jsonOutput = JsonConvert.SerializeObject(objOrders.ticketsResponse)
             Else
                 httpResponse = Request.CreateResponse(HttpStatusCode.InternalServerError)
-                Dim datares = New List(Of ticket)
-                jsonOutput = JsonConvert.SerializeObject(New tickets With {.ticket = datares, .fecha = DateTime.Now.ToString("yyyy-MM-dd")})
+                jsonOutput = JsonConvert.SerializeObject(New tickets With {.ticket = New List(Of ticket), .fecha = DateTime.Now.ToString("yyyy-MM-dd")})
             End If
 
             httpResponse.Content = New StringContent(jsonOutput, Encoding.UTF8, "application/json")

@@ -164,15 +164,15 @@ Namespace Controllers
 
             WriteActivityLog("SessionID: " & strSessionId & " -- " & strClientIp & " -- User: " & dataUser.user & " -- REQUEST GET Orders.", 1)
             Dim objPdvGetAud As New SierraApiPdv.PdvAud
-            Dim objOrders = JsonConvert.DeserializeObject(Of auditoriaInternal)(objPdvGetAud.GetAuditoriaIngresos(fecha, strSessionId, strClientIp, strUrlPath, dataUser.userid, dataUser.user, strMethod))
+            Dim objAuditoria = JsonConvert.DeserializeObject(Of auditoriaInternal)(objPdvGetAud.GetAuditoriaIngresos(fecha, strSessionId, strClientIp, strUrlPath, dataUser.userid, dataUser.user, strMethod))
 
 
             Dim httpResponse As HttpResponseMessage
             Dim jsonOutput As String
 
-            If objOrders.status = "200" Then
+            If objAuditoria.status = "200" Then
                 httpResponse = Request.CreateResponse(HttpStatusCode.OK)
-                jsonOutput = JsonConvert.SerializeObject(objOrders.audResponse)
+                jsonOutput = JsonConvert.SerializeObject(objAuditoria.audResponse)
             Else
                 httpResponse = Request.CreateResponse(HttpStatusCode.InternalServerError)
                 jsonOutput = JsonConvert.SerializeObject(New auditoria With {.status = "500", .data = New dataAud})
@@ -244,16 +244,16 @@ Namespace Controllers
             End If
 
             WriteActivityLog("SessionID: " & strSessionId & " -- " & strClientIp & " -- User: " & dataUser.user & " -- REQUEST GET Orders.", 1)
-            Dim objPdvGet As New SierraApiPdv.PdvTickets
-            Dim objOrders = JsonConvert.DeserializeObject(Of TicketsInternal)(objPdvGet.GetTickets(fecha, strSessionId, strClientIp, strUrlPath, dataUser.userid, dataUser.user, strMethod))
+            Dim objPdvGetTickets As New SierraApiPdv.PdvTickets
+            Dim objTickets = JsonConvert.DeserializeObject(Of TicketsInternal)(objPdvGetTickets.GetTickets(fecha, strSessionId, strClientIp, strUrlPath, dataUser.userid, dataUser.user, strMethod))
 
 
             Dim httpResponse As HttpResponseMessage
             Dim jsonOutput As String
 
-            If objOrders.status = "200" Then
+            If objTickets.status = "200" Then
                 httpResponse = Request.CreateResponse(HttpStatusCode.OK)
-                jsonOutput = JsonConvert.SerializeObject(objOrders.ticketsResponse)
+                jsonOutput = JsonConvert.SerializeObject(objTickets.ticketsResponse)
             Else
                 httpResponse = Request.CreateResponse(HttpStatusCode.InternalServerError)
                 jsonOutput = JsonConvert.SerializeObject(New tickets With {.ticket = New List(Of ticket), .fecha = DateTime.Now.ToString("yyyy-MM-dd")})

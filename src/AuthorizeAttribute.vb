@@ -17,7 +17,7 @@ Public Class AuthorizeAttribute
                 Dim headers = .Headers
                 Dim method = .Method.ToString()
                 If headers.Contains("Authorization") Then
-                    mBearerToken = headers.GetValues("Authorization").FirstOrDefault.ToString()
+                    mBearerToken = headers.GetValues("Authorization").FirstOrDefault()
                 End If
 
                 If mBearerToken.StartsWith("Bearer ") Then
@@ -38,7 +38,7 @@ Public Class AuthorizeAttribute
                 Dim headers = .Headers
                 Dim method = .Method.ToString()
                 If headers.Contains("Authorization") Then
-                    mBearerToken = headers.GetValues("Authorization").FirstOrDefault.ToString()
+                    mBearerToken = headers.GetValues("Authorization").FirstOrDefault()
                 End If
 
                 If mBearerToken.StartsWith("Bearer ") Then
@@ -64,7 +64,7 @@ Public Class AuthorizeAttribute
                 Dim headers = .Headers
                 Dim method = .Method.ToString()
                 If headers.Contains("Authorization") Then
-                    mBearerToken = headers.GetValues("Authorization").FirstOrDefault.ToString()
+                    mBearerToken = headers.GetValues("Authorization").FirstOrDefault()
                 End If
 
                 If mBearerToken.StartsWith("Bearer ") Then

@@ -60,7 +60,7 @@ Namespace Controllers
                     Return ResponseMessage(response)
                 End If
 
-                If String.IsNullOrEmpty(dataUser.valid) = True OrElse CBool(dataUser.valid = "0") = True Then
+                If String.IsNullOrEmpty(dataUser.valid) = True OrElse dataUser.valid = "0" Then
                     '401
                     Dim objError As New JSON_Token_ResponseError
                     objError.error = "invalid_grant"
@@ -141,7 +141,7 @@ Namespace Controllers
                     Return ResponseMessage(response)
                 End If
 
-                If String.IsNullOrEmpty(dataUser.valid) = True OrElse CBool(dataUser.valid = "0") = True Then
+                If String.IsNullOrEmpty(dataUser.valid) = True OrElse dataUser.valid = "0" Then
                     '401
                     Dim objError As New JSON_Token_ResponseError
                     objError.error = "invalid_grant"
@@ -222,7 +222,7 @@ Namespace Controllers
                     Return ResponseMessage(response)
                 End If
 
-                If String.IsNullOrEmpty(dataUser.valid) = True OrElse CBool(dataUser.valid = "0") = True Then
+                If String.IsNullOrEmpty(dataUser.valid) = True OrElse dataUser.valid = "0" Then
                     '401
                     Dim objError As New JSON_Token_ResponseError
                     objError.error = "invalid_grant"
@@ -305,7 +305,7 @@ Namespace Controllers
                     Return ResponseMessage(response)
                 End If
 
-                If String.IsNullOrEmpty(dataUser.valid) = True OrElse CBool(dataUser.valid = "0") = True Then
+                If String.IsNullOrEmpty(dataUser.valid) = True OrElse dataUser.valid = "0" Then
                     '401
                     Dim objError As New JSON_Token_ResponseError
                     objError.error = "invalid_grant"

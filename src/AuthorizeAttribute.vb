@@ -24,7 +24,7 @@ Public Class AuthorizeAttribute
                     mBearerToken = mBearerToken.Replace("Bearer ", "")
                 End If
 
-                AddCardexTokens(actionContext.Request.RequestUri.AbsolutePath, method, 401, System.Net.HttpStatusCode.Unauthorized.ToString(), GetIpAddress().Trim(), mBearerToken)
+                AddCardexTokens(actionContext.Request.RequestUri.AbsolutePath, method, System.Net.HttpStatusCode.Unauthorized, System.Net.HttpStatusCode.Unauthorized.ToString(), GetIpAddress().Trim(), mBearerToken)
 
             End With
             Dim json As String = JsonConvert.SerializeObject(New With {.Message = "Authorization has been denied for this request."})
@@ -44,7 +44,7 @@ Public Class AuthorizeAttribute
                 If mBearerToken.StartsWith("Bearer ") Then
                     mBearerToken = mBearerToken.Replace("Bearer ", "")
                 End If
-                AddCardexTokens(actionContext.Request.RequestUri.AbsolutePath, method, 403, System.Net.HttpStatusCode.Forbidden.ToString(), GetIpAddress().Trim(), mBearerToken)
+                AddCardexTokens(actionContext.Request.RequestUri.AbsolutePath, method, System.Net.HttpStatusCode.Forbidden, System.Net.HttpStatusCode.Forbidden.ToString(), GetIpAddress().Trim(), mBearerToken)
             End With
             Dim json As String = JsonConvert.SerializeObject(New With {.Message = "Client authenticated but does not have permission to access the requested resource."})
             actionContext.Response = New HttpResponseMessage With {
@@ -75,7 +75,7 @@ Public Class AuthorizeAttribute
                     mBearerToken = "DEBUG MODE"
                 End If
 
-                AddCardexTokens(actionContext.Request.RequestUri.AbsolutePath, method, 202, System.Net.HttpStatusCode.Accepted.ToString(), GetIpAddress().Trim(), mBearerToken)
+                AddCardexTokens(actionContext.Request.RequestUri.AbsolutePath, method, System.Net.HttpStatusCode.Accepted, System.Net.HttpStatusCode.Accepted.ToString(), GetIpAddress().Trim(), mBearerToken)
 
             End With
         End If
